@@ -1,0 +1,103 @@
+Imports DalnoRix.Coho.IpcLibrary
+Imports System.IO.Pipes
+
+Module Mod_NamedPipes
+
+    Public SendData() As Byte
+    Public ReceiveData() As Byte
+
+    Dim KeepPipe As PipeStream
+    Dim cli As IpcClientPipe
+    Dim TimerReference As Threading.Timer
+    Dim TimerCanceled As Boolean
+
+
+    ''' <summary>
+    ''' Two zero bytes, so the request written is three zero bytes.
+    ''' </summary>
+    Public Sub MainStart()
+        ReDim SendData(1)
+        Dim th As Threading.Thread = New Threading.Thread(AddressOf ThreadProc)
+        th.Start(0)
+    End Sub
+
+    ''' <summary>
+    ''' SendData gets one extra zero byte; the request runs on its own thread, so this returns
+    ''' before any reply.
+    ''' </summary>
+    Public Sub Main(Data() As Byte)
+        ReDim SendData(UBound(Data) + 1)
+        Array.Copy(Data, SendData, Data.Length)
+        Dim th As Threading.Thread = New Threading.Thread(AddressOf ThreadProc)
+        th.Start(0)
+    End Sub
+
+    Sub ThreadProc(ByVal n As Object)
+        Dim myId As Int32 = DirectCast(n, Int32)
+        ' These locals hide the module-level cli and KeepPipe.
+        Dim cli As IpcClientPipe = New IpcClientPipe(".", "ExamplePipeName")
+        Dim KeepPipe As PipeStream
+        Try
+            ' Waits at most 10 ms; if no server answers, nothing is sent and ReceiveData keeps its
+            ' last contents.
+            KeepPipe = cli.Connect(10)
+        Catch ex As Exception
+            Exit Sub
+        End Try
+        Dim str As String = "Request " & CStr(myId)
+        Dim pipeData() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
+        ' When SendData is set, it replaces the request text and gains one trailing zero byte.
+        If IsNothing(SendData) = False Then
+            ReDim pipeData(UBound(SendData) + 1)
+            Array.Copy(SendData, pipeData, SendData.Length)
+        End If
+
+        KeepPipe.Write(pipeData, 0, pipeData.Length)
+
+        ' === Timer
+        Dim stateObj As New StateObjClass()
+        stateObj.TimerCanceled = False
+        stateObj.SomeValue = 1
+        Dim TimerDelegate As New Threading.TimerCallback(AddressOf TimerTask)
+        Dim timerItem As New Threading.Timer(TimerDelegate, stateObj, 500, 500)
+        stateObj.TimerReference = timerItem
+        While KeepPipe.InBufferSize = 0 And stateObj.SomeValue < 1
+        End While
+        stateObj.TimerCanceled = True
+        ' === Timer
+
+        ReDim ReceiveData(4095)
+        ' A single Read; bytes after the reply stay zero, and ProcessData gets the whole 4096-byte
+        ' buffer.
+        Dim cnt As Integer = KeepPipe.Read(ReceiveData, 0, ReceiveData.Length)
+        Mod_ProcessData.ProcessData(ReceiveData)
+
+        If ReceiveData(0) = 0 Then
+            Dim r As String = "test"
+
+        End If
+
+        KeepPipe.Close()
+
+    End Sub
+
+    ''' <summary>
+    ''' Ticks every 500 ms; the timer is disposed only on a tick after TimerCanceled is set.
+    ''' </summary>
+    Private Sub TimerTask(ByVal StateObj As Object)
+        ' Used for a timer
+        Dim localState As StateObjClass = CType(StateObj, StateObjClass)
+        ' An Interlocked operator is *really* fast.
+        Threading.Interlocked.Increment(localState.SomeValue)
+        If localState.TimerCanceled = True Then
+            localState.TimerReference.Dispose()
+        End If
+    End Sub
+    Private Class StateObjClass
+        ' Used to hold parameters for calls to TimerTask.
+        Public SomeValue As Integer
+        Public TimerReference As Threading.Timer
+        Public TimerCanceled As Boolean
+    End Class
+
+End Module
