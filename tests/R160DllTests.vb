@@ -7,19 +7,24 @@ Public Class R160DllTests
 
     Private Shared ReadOnly Frame() As Byte = {95, 164, 146, 12, 34, 250, 80, 1, 2, 3, 4}
 
-    Private Shared Function StartStandIn(frame() As Byte) As Process
+    ''' <summary>
+    ''' Starts the stand-in with this frame, requests a reading of it, runs the check and returns what
+    ''' the stand-in printed.
+    ''' </summary>
+    Private Shared Function WithStandIn(frame() As Byte, check As Action) As String
         Dim info As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True}
         info.ArgumentList.Add(IO.Path.Combine(AppContext.BaseDirectory, "appcontrol.dll"))
         For Each b As Byte In frame
             info.ArgumentList.Add(b.ToString())
         Next
-        Return Process.Start(info)
-    End Function
-
-    ''' <summary>Stops the stand-in and returns what it printed.</summary>
-    Private Shared Function StopStandIn(standIn As Process) As String
-        standIn.Kill(True)
-        standIn.WaitForExit()
+        Dim standIn As Process = Process.Start(info)
+        Try
+            Assert.True(RequestReading(frame))
+            check()
+        Finally
+            standIn.Kill(True)
+            standIn.WaitForExit()
+        End Try
         Return standIn.StandardOutput.ReadToEnd()
     End Function
 
@@ -58,66 +63,55 @@ Public Class R160DllTests
 
     <Fact>
     Public Sub RequestDataThenReadDataDecodesTheFrame()
-        Dim standIn As Process = StartStandIn(Frame)
-        Try
-            Assert.True(RequestReading(Frame))
-            Dim head, pitch, roll, metres, feet, bar, psi As Single
-            Dim led As Byte
-            Dim messages() As Byte = Nothing
-            Assert.Equal(0, R160Dll.ReadData(head, pitch, roll, metres, feet, bar, psi, led, messages))
-            Assert.Equal(0.7, head, 3)
-            Assert.Equal(45.0, pitch, 3)
-            Assert.Equal(3.5, roll, 3)
-            Assert.Equal(12.34, metres, 3)
-            Assert.Equal(40.49, feet, 2)
-            Assert.Equal(1.6, bar, 3)
-            Assert.Equal(23.2, psi, 1)
-            Assert.Equal(80, led)
-            Assert.Equal({1, 2, 3, 4}, messages)
-        Finally
-            StopStandIn(standIn)
-        End Try
+        WithStandIn(Frame,
+            Sub()
+                Dim head, pitch, roll, metres, feet, bar, psi As Single
+                Dim led As Byte
+                Dim messages() As Byte = Nothing
+                Assert.Equal(0, R160Dll.ReadData(head, pitch, roll, metres, feet, bar, psi, led, messages))
+                Assert.Equal(0.7, head, 3)
+                Assert.Equal(45.0, pitch, 3)
+                Assert.Equal(3.5, roll, 3)
+                Assert.Equal(12.34, metres, 3)
+                Assert.Equal(40.49, feet, 2)
+                Assert.Equal(1.6, bar, 3)
+                Assert.Equal(23.2, psi, 1)
+                Assert.Equal(80, led)
+                Assert.Equal({1, 2, 3, 4}, messages)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub RawReadersGiveTheFrameBack()
         Dim frame() As Byte = {95, 164, 146, 12, 34, 250, 80, 5, 6, 7, 8}
-        Dim standIn As Process = StartStandIn(frame)
-        Try
-            Assert.True(RequestReading(frame))
-            Dim raw() As Byte = Nothing
-            Dim head, pitch, roll, pressure As Byte
-            Dim messages() As Byte = Nothing
-            Assert.Equal(0, R160Dll.ReadDataRaw(raw))
-            Assert.Equal(frame, raw.Take(11))
-            Assert.Equal(0, R160Dll.ReadPositionHeadRaw(head))
-            Assert.Equal(0, R160Dll.ReadPitchRaw(pitch))
-            Assert.Equal(0, R160Dll.ReadRollRaw(roll))
-            Assert.Equal(0, R160Dll.ReadPressureRaw(pressure))
-            Assert.Equal(0, R160Dll.ReadMessages(messages))
-            Assert.Equal({95, 164, 146, 250}, {head, pitch, roll, pressure})
-            Assert.Equal({5, 6, 7, 8}, messages)
-        Finally
-            StopStandIn(standIn)
-        End Try
+        WithStandIn(frame,
+            Sub()
+                Dim raw() As Byte = Nothing
+                Dim head, pitch, roll, pressure As Byte
+                Dim messages() As Byte = Nothing
+                Assert.Equal(0, R160Dll.ReadDataRaw(raw))
+                Assert.Equal(frame, raw.Take(11))
+                Assert.Equal(0, R160Dll.ReadPositionHeadRaw(head))
+                Assert.Equal(0, R160Dll.ReadPitchRaw(pitch))
+                Assert.Equal(0, R160Dll.ReadRollRaw(roll))
+                Assert.Equal(0, R160Dll.ReadPressureRaw(pressure))
+                Assert.Equal(0, R160Dll.ReadMessages(messages))
+                Assert.Equal({95, 164, 146, 250}, {head, pitch, roll, pressure})
+                Assert.Equal({5, 6, 7, 8}, messages)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub SetDistanceIsSentByTheNextRequest()
-        Dim frame() As Byte = {95, 164, 146, 12, 34, 250, 80, 9, 9, 9, 9}
-        Dim standIn As Process = StartStandIn(frame)
-        Dim printed As String
-        Try
-            Assert.True(RequestReading(frame))
-            Assert.Equal(0, R160Dll.SetDistanceMetric(3.25))
-            Assert.Equal(0, R160Dll.RequestData())
-            Assert.True(WaitFor(Function() Math.Abs(CableMetres() - 3.25) < 0.001, 30))
-            Assert.Equal(0, R160Dll.SetDistanceImperial(10))
-            Assert.Equal(0, R160Dll.RequestData())
-            Assert.True(WaitFor(Function() Math.Abs(CableMetres() - 3.05) < 0.001, 30))
-        Finally
-            printed = StopStandIn(standIn)
-        End Try
+        Dim printed As String = WithStandIn({95, 164, 146, 12, 34, 250, 80, 9, 9, 9, 9},
+            Sub()
+                Assert.Equal(0, R160Dll.SetDistanceMetric(3.25))
+                Assert.Equal(0, R160Dll.RequestData())
+                Assert.True(WaitFor(Function() Math.Abs(CableMetres() - 3.25) < 0.001, 30))
+                Assert.Equal(0, R160Dll.SetDistanceImperial(10))
+                Assert.Equal(0, R160Dll.RequestData())
+                Assert.True(WaitFor(Function() Math.Abs(CableMetres() - 3.05) < 0.001, 30))
+            End Sub)
         Assert.Contains("Request: 251 1 3 25 ", printed)
         Assert.Equal(1, R160Dll.SetDistanceMetric(-1))
     End Sub
@@ -126,15 +120,12 @@ Public Class R160DllTests
     Public Sub HeadByteAboveLevelAndZeroHead()
         For Each frameAndHead In {(New Byte() {115, 164, 146, 12, 34, 250, 80, 11, 11, 11, 11}, 11.3),
                                   (New Byte() {0, 164, 146, 12, 34, 250, 80, 12, 12, 12, 12}, 0.0)}
-            Dim standIn As Process = StartStandIn(frameAndHead.Item1)
-            Try
-                Assert.True(RequestReading(frameAndHead.Item1))
-                Dim head As Single
-                Assert.Equal(0, R160Dll.ReadPositionHead(head))
-                Assert.Equal(frameAndHead.Item2, head, 3)
-            Finally
-                StopStandIn(standIn)
-            End Try
+            WithStandIn(frameAndHead.Item1,
+                Sub()
+                    Dim head As Single
+                    Assert.Equal(0, R160Dll.ReadPositionHead(head))
+                    Assert.Equal(frameAndHead.Item2, head, 3)
+                End Sub)
         Next
     End Sub
 
