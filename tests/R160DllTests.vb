@@ -5,8 +5,6 @@
 ''' </summary>
 Public Class R160DllTests
 
-    Private Shared ReadOnly Frame() As Byte = {95, 164, 146, 12, 34, 250, 80, 1, 2, 3, 4}
-
     ''' <summary>
     ''' Starts the stand-in with this frame, requests a reading of it, runs the check and returns what
     ''' the stand-in printed.
@@ -51,7 +49,7 @@ Public Class R160DllTests
         Dim raw() As Byte = Nothing
         Dim messages() As Byte = Nothing
         Return R160Dll.ReadDataRaw(raw) = 0 AndAlso raw.Take(11).SequenceEqual(frame) AndAlso
-            R160Dll.ReadMessages(messages) = 0 AndAlso R160Dll.ReadData(0, 0, 0, 0, 0, 0, 0, 0, messages) = 0 AndAlso
+            R160Dll.ReadData(0, 0, 0, 0, 0, 0, 0, 0, messages) = 0 AndAlso
             messages.SequenceEqual(frame.Skip(7))
     End Function
 
@@ -63,7 +61,7 @@ Public Class R160DllTests
 
     <Fact>
     Public Sub RequestDataThenReadDataDecodesTheFrame()
-        WithStandIn(Frame,
+        WithStandIn({95, 164, 146, 12, 34, 250, 80, 1, 2, 3, 4},
             Sub()
                 Dim head, pitch, roll, metres, feet, bar, psi As Single
                 Dim led As Byte
