@@ -46,38 +46,45 @@ Module Mod_NamedPipes
         End Try
         Dim str As String = "Request " & CStr(myId)
         Dim pipeData() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
-        ' When SendData is set, it replaces the request text and gains one trailing zero byte.
-        If IsNothing(SendData) = False Then
-            ReDim pipeData(UBound(SendData) + 1)
-            Array.Copy(SendData, pipeData, SendData.Length)
+        ' When SendData is set, it replaces the request text and gains one trailing zero byte. It is
+        ' read once, as other threads replace it.
+        Dim Request() As Byte = SendData
+        If IsNothing(Request) = False Then
+            ReDim pipeData(UBound(Request) + 1)
+            Array.Copy(Request, pipeData, Request.Length)
         End If
 
-        KeepPipe.Write(pipeData, 0, pipeData.Length)
+        Try
+            KeepPipe.Write(pipeData, 0, pipeData.Length)
 
-        ' === Timer
-        Dim stateObj As New StateObjClass()
-        stateObj.TimerCanceled = False
-        stateObj.SomeValue = 1
-        Dim TimerDelegate As New Threading.TimerCallback(AddressOf TimerTask)
-        Dim timerItem As New Threading.Timer(TimerDelegate, stateObj, 500, 500)
-        stateObj.TimerReference = timerItem
-        While KeepPipe.InBufferSize = 0 And stateObj.SomeValue < 1
-        End While
-        stateObj.TimerCanceled = True
-        ' === Timer
+            ' === Timer
+            Dim stateObj As New StateObjClass()
+            stateObj.TimerCanceled = False
+            stateObj.SomeValue = 1
+            Dim TimerDelegate As New Threading.TimerCallback(AddressOf TimerTask)
+            Dim timerItem As New Threading.Timer(TimerDelegate, stateObj, 500, 500)
+            stateObj.TimerReference = timerItem
+            While KeepPipe.InBufferSize = 0 And stateObj.SomeValue < 1
+            End While
+            stateObj.TimerCanceled = True
+            ' === Timer
 
-        ReDim ReceiveData(4095)
-        ' A single Read; bytes after the reply stay zero, and ProcessData gets the whole 4096-byte
-        ' buffer.
-        Dim cnt As Integer = KeepPipe.Read(ReceiveData, 0, ReceiveData.Length)
-        Mod_ProcessData.ProcessData(ReceiveData)
+            ' A single Read into this thread's own buffer, as another request may replace
+            ' ReceiveData; bytes after the reply stay zero, and ProcessData gets all 4096 bytes.
+            Dim Reply(4095) As Byte
+            ReceiveData = Reply
+            Dim cnt As Integer = KeepPipe.Read(Reply, 0, Reply.Length)
+            Mod_ProcessData.ProcessData(Reply)
 
-        If ReceiveData(0) = 0 Then
-            Dim r As String = "test"
+            If ReceiveData(0) = 0 Then
+                Dim r As String = "test"
 
-        End If
-
-        KeepPipe.Close()
+            End If
+        Catch ex As Exception
+            ' The server went away during the request: nothing is decoded.
+        Finally
+            KeepPipe.Close()
+        End Try
 
     End Sub
 

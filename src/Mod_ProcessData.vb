@@ -20,8 +20,10 @@ Module Mod_ProcessData
     ''' thread.
     ''' </summary>
     Public Sub ProcessData(ByVal Data() As Byte)
-        ReDim Mod_NamedPipes.SendData(Data.Length)
-        Array.Copy(Data, Mod_NamedPipes.SendData, Data.Length)
+        ' Filled before it replaces SendData, which a new request may resize meanwhile.
+        Dim Reply(Data.Length) As Byte
+        Array.Copy(Data, Reply, Data.Length)
+        Mod_NamedPipes.SendData = Reply
         Dim th As Threading.Thread = New Threading.Thread(AddressOf ThreadProc)
         th.Start(Data)
     End Sub

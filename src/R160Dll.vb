@@ -35,7 +35,7 @@ Public Class R160Dll
 
     Private Function ChangeProcessName(ByRef Name As String) As Integer
         Try
-            ProcessName = ProcessName
+            ProcessName = Name
 
             Return 0
         Catch ex As System.Exception
@@ -67,9 +67,9 @@ Public Class R160Dll
                 'Write GuaranteeData
                 Dim SendBytes() As Byte = New Byte(4) {}
                 ' Example: 3.25 m gives 25 here (the centimetre part) and 3 below (whole metres).
-                ' Subtracting 0.49 before rounding keeps 3.7 m at 3 rather than 4.
+                ' Rounding down keeps 3.7 m and 3.99 m at 3 rather than 4.
                 Dim SendBytesVariable1 As Single = (SetDistanceMeter * 100) Mod 100
-                Dim SendBytesVariable2 As Single = Math.Round(SetDistanceMeter - 0.49, 0)
+                Dim SendBytesVariable2 As Single = Math.Floor(SetDistanceMeter)
 
                 ' The clamp keeps the Byte conversion from overflowing above 255. A negative value
                 ' still throws, the catch returns 1 and SetDistance stays True.
