@@ -76,7 +76,7 @@ Module Mod_NamedPipes
             Dim cnt As Integer = KeepPipe.Read(Reply, 0, Reply.Length)
             Mod_ProcessData.ProcessData(Reply)
 
-            If ReceiveData(0) = 0 Then
+            If Reply(0) = 0 Then
                 Dim r As String = "test"
 
             End If
