@@ -68,17 +68,17 @@ Public Class R160Dll
                 Dim SendBytes() As Byte = New Byte(4) {}
                 ' Example: 3.25 m gives 25 here (the centimetre part) and 3 below (whole metres).
                 ' Rounding down keeps 3.7 m and 3.99 m at 3 rather than 4.
-                Dim SendBytesVariable1 As Single = (SetDistanceMeter * 100) Mod 100
-                Dim SendBytesVariable2 As Single = Math.Floor(SetDistanceMeter)
+                Dim Centimetres As Single = (SetDistanceMeter * 100) Mod 100
+                Dim WholeMetres As Single = Math.Floor(SetDistanceMeter)
 
                 ' The clamp keeps the Byte conversion from overflowing above 255. A negative value
                 ' still throws, the catch returns 1 and SetDistance stays True.
-                If SendBytesVariable2 > 255 Then
-                    SendBytesVariable2 = 255
+                If WholeMetres > 255 Then
+                    WholeMetres = 255
                 End If
 
-                If SendBytesVariable1 > 255 Then
-                    SendBytesVariable1 = 255
+                If Centimetres > 255 Then
+                    Centimetres = 255
                 End If
 
                 Try
@@ -86,8 +86,8 @@ Public Class R160Dll
                     ' 0.
                     SendBytes(0) = 251
                     SendBytes(1) = 1
-                    SendBytes(2) = SendBytesVariable2
-                    SendBytes(3) = SendBytesVariable1
+                    SendBytes(2) = WholeMetres
+                    SendBytes(3) = Centimetres
 
                     Main(SendBytes)
                     SetDistance = False
@@ -342,22 +342,22 @@ Public Class R160Dll
         ' cannot be converted, and negative ones throw on the Byte conversion. Nothing is sent
         ' until the next RequestData call.
         Dim SendBytes() As Byte = New Byte(4) {}
-        Dim SendBytesVariable1 As Single = (DistanceMetric * 100) Mod 100
-        Dim SendBytesVariable2 As Single = Math.Round(DistanceMetric - 0.49, 0)
+        Dim Centimetres As Single = (DistanceMetric * 100) Mod 100
+        Dim WholeMetres As Single = Math.Round(DistanceMetric - 0.49, 0)
 
-        If SendBytesVariable2 > 255 Then
-            SendBytesVariable2 = 255
+        If WholeMetres > 255 Then
+            WholeMetres = 255
         End If
 
-        If SendBytesVariable1 > 255 Then
-            SendBytesVariable1 = 255
+        If Centimetres > 255 Then
+            Centimetres = 255
         End If
 
         Try
             SendBytes(0) = 251
             SendBytes(1) = 1
-            SendBytes(2) = SendBytesVariable2
-            SendBytes(3) = SendBytesVariable1
+            SendBytes(2) = WholeMetres
+            SendBytes(3) = Centimetres
 
             ' These are set only after every byte has converted, so a rejected value leaves any
             ' earlier pending distance as it was.
@@ -377,22 +377,22 @@ Public Class R160Dll
         ' Feet to metres. Example: 10 ft gives about 3.048 m, which is sent as 3 and 5 (304.8 Mod
         ' 100 = 4.8, rounded on conversion to Byte).
         Dim DistanceMetric As Double = DistanceImperial / 3.2808399
-        Dim SendBytesVariable1 As Single = (DistanceMetric * 100) Mod 100
-        Dim SendBytesVariable2 As Single = Math.Round(DistanceMetric - 0.49, 0)
+        Dim Centimetres As Single = (DistanceMetric * 100) Mod 100
+        Dim WholeMetres As Single = Math.Round(DistanceMetric - 0.49, 0)
 
-        If SendBytesVariable2 > 255 Then
-            SendBytesVariable2 = 255
+        If WholeMetres > 255 Then
+            WholeMetres = 255
         End If
 
-        If SendBytesVariable1 > 255 Then
-            SendBytesVariable1 = 255
+        If Centimetres > 255 Then
+            Centimetres = 255
         End If
 
         Try
             SendBytes(0) = 251
             SendBytes(1) = 1
-            SendBytes(2) = SendBytesVariable2
-            SendBytes(3) = SendBytesVariable1
+            SendBytes(2) = WholeMetres
+            SendBytes(3) = Centimetres
 
             SetDistance = True
             ' The distance is stored in metres, so RequestData encodes values from both setters
