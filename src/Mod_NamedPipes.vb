@@ -44,7 +44,7 @@ Module Mod_NamedPipes
         Catch ex As Exception
             Exit Sub
         End Try
-        Dim str As String = "Request " & CStr(myId)
+        Dim str As String = "Request " & myId
         Dim pipeData() As Byte = System.Text.Encoding.UTF8.GetBytes(str)
         ' When SendData is set, it replaces the request text and gains one trailing zero byte. It is
         ' read once, as other threads replace it.

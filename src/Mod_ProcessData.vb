@@ -101,8 +101,8 @@ Module Mod_ProcessData
             Dim KabelLengteCm As Single
             Try
                 ' Byte 3 is metres and byte 4 centimetres: 12 and 34 give 12.34 m, 40.49 ft.
-                KabelLengteCm = CInt(Data(3) * 100)
-                KabelLengteCm += CInt(Data(4))
+                KabelLengteCm = Data(3) * 100
+                KabelLengteCm += Data(4)
                 Kabellengte = KabelLengteCm / 100
                 KabellengteFeet = Kabellengte * 3.2808399
             Catch ex As Exception
