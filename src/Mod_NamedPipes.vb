@@ -73,13 +73,8 @@ Module Mod_NamedPipes
             ' ReceiveData; bytes after the reply stay zero, and ProcessData gets all 4096 bytes.
             Dim Reply(4095) As Byte
             ReceiveData = Reply
-            Dim cnt As Integer = KeepPipe.Read(Reply, 0, Reply.Length)
+            KeepPipe.Read(Reply, 0, Reply.Length)
             Mod_ProcessData.ProcessData(Reply)
-
-            If Reply(0) = 0 Then
-                Dim r As String = "test"
-
-            End If
         Catch ex As Exception
             ' The server went away during the request: nothing is decoded.
         Finally
