@@ -60,11 +60,11 @@ Module Mod_NamedPipes
             ' === Timer
             Dim stateObj As New StateObjClass()
             stateObj.TimerCanceled = False
-            stateObj.SomeValue = 1
+            stateObj.TickCount = 1
             Dim TimerDelegate As New Threading.TimerCallback(AddressOf TimerTask)
             Dim timerItem As New Threading.Timer(TimerDelegate, stateObj, 500, 500)
             stateObj.TimerReference = timerItem
-            While KeepPipe.InBufferSize = 0 And stateObj.SomeValue < 1
+            While KeepPipe.InBufferSize = 0 And stateObj.TickCount < 1
             End While
             stateObj.TimerCanceled = True
             ' === Timer
@@ -90,14 +90,14 @@ Module Mod_NamedPipes
         ' Used for a timer
         Dim localState As StateObjClass = CType(StateObj, StateObjClass)
         ' An Interlocked operator is *really* fast.
-        Threading.Interlocked.Increment(localState.SomeValue)
+        Threading.Interlocked.Increment(localState.TickCount)
         If localState.TimerCanceled = True Then
             localState.TimerReference.Dispose()
         End If
     End Sub
     Private Class StateObjClass
         ' Used to hold parameters for calls to TimerTask.
-        Public SomeValue As Integer
+        Public TickCount As Integer
         Public TimerReference As Threading.Timer
         Public TimerCanceled As Boolean
     End Class
