@@ -343,7 +343,7 @@ Public Class R160Dll
         ' until the next RequestData call.
         Dim SendBytes() As Byte = New Byte(4) {}
         Dim Centimetres As Single = (DistanceMetric * 100) Mod 100
-        Dim WholeMetres As Single = Math.Round(DistanceMetric - 0.49, 0)
+        Dim WholeMetres As Single = Math.Floor(DistanceMetric)
 
         If WholeMetres > 255 Then
             WholeMetres = 255
@@ -378,7 +378,7 @@ Public Class R160Dll
         ' 100 = 4.8, rounded on conversion to Byte).
         Dim DistanceMetric As Double = DistanceImperial / 3.2808399
         Dim Centimetres As Single = (DistanceMetric * 100) Mod 100
-        Dim WholeMetres As Single = Math.Round(DistanceMetric - 0.49, 0)
+        Dim WholeMetres As Single = Math.Floor(DistanceMetric)
 
         If WholeMetres > 255 Then
             WholeMetres = 255

@@ -115,6 +115,7 @@ Public Class R160DllTests
             End Sub)
         Assert.Contains("Request: 251 1 3 25 ", printed)
         Assert.Equal(1, R160Dll.SetDistanceMetric(-1))
+        Assert.Equal(1, R160Dll.SetDistanceMetric(-0.004))
     End Sub
 
     <Fact>
